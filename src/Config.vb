@@ -5,7 +5,7 @@ Module Config
     Public Const WEB_MyVersionFile As String = "version.xml"
     Public Const ConfFileName = "configs.xml"
 
-    Public Const File = "GalmelioActualizador.zip"
+    Public Const ZipFileName = "GalmelioActualizador.zip"
 
     Public Function URLs() As List(Of String)
         If RootUrls.Count > 0 Then Return RootUrls
@@ -26,7 +26,7 @@ Module Config
     Public ReadOnly Property AppPath As String
         Get
             Dim assemblyPath As String = Reflection.Assembly.GetEntryAssembly.Location
-            Dim parts = Split(assemblyPath, "\")
+            Dim parts = Split(assemblyPath, IO.Path.DirectorySeparatorChar)
             Dim appName As String = parts(parts.Count - 1)
             Return Replace(assemblyPath, appName, "")
         End Get
