@@ -5,9 +5,9 @@ Class HandlesManager
     Friend Shared Function Release() As Boolean
         Try
             For Each file In Directory.GetFiles(C.AppPath).Where(Function(x) {".exe", ".dll"}.Contains(Path.GetExtension(x).ToLower()))
-                If file.ToLower.Contains("autoupdate") Then _
+                If Path.GetFileName(file).ToLower.Contains("autoupdate") Then _
                     Continue For
-                If file.ToLower.Contains("handle") Then _
+                If Path.GetFileName(file).ToLower.Contains("handle") Then _
                     Continue For
 
                 CloseProcess(file)
@@ -51,7 +51,8 @@ Class HandlesManager
 
     Private Shared Sub CloseHandle(pid As String, handle As String)
         Dim args = String.Format("-c {0} -y -p {1}", handle, pid)
-        Using StartHandleProcess(args)
+        Using proc = StartHandleProcess(args)
+            proc.WaitForExit()
         End Using
     End Sub
 

@@ -83,16 +83,16 @@ Module Utils
     End Function
 
     Friend Sub Notificar(body As String, sucesso As Boolean)
-        Dim schoolLog = "auto_update_log_" & Now.ToString("yyyyMMddhhmmss")
+        Dim schoolLog = "auto_update_log_" & Now.ToString("yyyyMMddHHmmss")
 
-        Dim currentFolder As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().CodeBase)
+        Dim currentFolder As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
         Dim pathToSchoolLog = Path.Combine(currentFolder, schoolLog)
         Try
             Dim schoolData As XmlElement = GetSchoolData()
 
             Dim nif = If(sucesso, schoolData("NIF").InnerText, "000000000")
 
-            File.WriteAllText(schoolLog, schoolData("Nome").InnerText & " (" & schoolData("NIF").InnerText & ") " & vbCrLf & vbCrLf & body)
+            File.WriteAllText(pathToSchoolLog, schoolData("Nome").InnerText & " (" & schoolData("NIF").InnerText & ") " & vbCrLf & vbCrLf & body)
 
             Dim result As New ClientesMessageDTO With {
                 .NIF = nif,
@@ -100,7 +100,7 @@ Module Utils
             }
             result.Notificar()
         Catch ex As Exception
-            File.WriteAllText(schoolLog & "_", ex.ToString())
+            File.WriteAllText(pathToSchoolLog & "_", ex.ToString())
         End Try
     End Sub
 

@@ -5,10 +5,10 @@ Public Class NotifyTests
 
     <Fact>
     Sub NotificarWritesTheSchoolLog()
-        Directory.SetCurrentDirectory(NewFolder())
+        Array.ForEach(Logs(Output), AddressOf File.Delete)
         C.Notificar("corpo da mensagem", True)
 
-        Dim log = File.ReadAllText(Assert.Single(Logs(".")))
+        Dim log = File.ReadAllText(Assert.Single(Logs(Output)))
         Assert.Contains("Escola Exemplo (123456789)", log)
         Assert.Contains("corpo da mensagem", log)
     End Sub
@@ -18,10 +18,10 @@ Public Class NotifyTests
         Dim configs = Path.Combine(C.AppPath, C.ConfFileName)
         File.Move(configs, configs & ".away")
         Try
-            Directory.SetCurrentDirectory(NewFolder())
+            Array.ForEach(Logs(Output), AddressOf File.Delete)
             C.Notificar("corpo da mensagem", False)
 
-            Dim log = Assert.Single(Logs("."))
+            Dim log = Assert.Single(Logs(Output))
             Assert.EndsWith("_", log)
             Assert.Contains("FileNotFoundException", File.ReadAllText(log))
         Finally

@@ -44,7 +44,7 @@ Public Class UpdateRunTests
                     RunUpdater(app)
 
                     Assert.True(running.WaitForExit(10000))
-                    Until(Function() Not held())
+                    Assert.False(held())
                     Assert.False(holder.HasExited)
                 Finally
                     running.Kill()
