@@ -43,18 +43,18 @@ Class Instance
     Public Shared Sub Install()
         SetName()
         SetPath(C.AppPath)
-        Install("i")
+        RunInstallScript("i")
     End Sub
 
     Public Shared Sub Uninstall()
         OLD_SERVICE_NAME = FullName()
-        Install("u")
+        RunInstallScript("u")
     End Sub
 
-    Private Shared Sub Install(var As String)
+    Private Shared Sub RunInstallScript(action As String)
         Dim proc As New Process
         proc.StartInfo.FileName = INSTALL_NAME
-        proc.StartInfo.Arguments = "/" & var
+        proc.StartInfo.Arguments = "/" & action
         proc.Start()
         proc.WaitForExit()
     End Sub
