@@ -8,7 +8,7 @@ Class Instance
     Public Const SERVICE_EXE_CONFIG = "GalmelioUpdater.Service.exe.config"
     Public Const INSTALL_NAME = "install.bat"
 
-    Private Shared OLD_SERVICE_NAME As String = SERVICE_NAME_PREFIX
+    Private Shared OldServiceName As String = SERVICE_NAME_PREFIX
 
     Private Shared Function ReadInstallScript() As String()
         Return File.ReadAllLines(INSTALL_NAME, Encoding.UTF8)
@@ -33,7 +33,7 @@ Class Instance
     Private Shared Sub SetName()
         Try
             Dim data() As String = ReadInstallScript()
-            data(8) = "set svcName=""" & OLD_SERVICE_NAME & """"
+            data(8) = "set svcName=""" & OldServiceName & """"
             WriteInstallScript(data)
         Catch
 
@@ -47,7 +47,7 @@ Class Instance
     End Sub
 
     Public Shared Sub Uninstall()
-        OLD_SERVICE_NAME = FullName()
+        OldServiceName = FullName()
         RunInstallScript("u")
     End Sub
 
