@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net
 Imports System.Xml
-Imports System.Security.Cryptography
 
 Module Utils
 
@@ -94,11 +93,11 @@ Module Utils
 
             File.WriteAllText(pathToSchoolLog, schoolData("Nome").InnerText & " (" & schoolData("NIF").InnerText & ") " & vbCrLf & vbCrLf & body)
 
-            Dim result As New ClientesMessageDTO With {
+            Dim notification As New ClientesMessageDTO With {
                 .NIF = nif,
                 .Message = "Galmelio Atualizador" & vbCrLf & vbCrLf & body
             }
-            result.Notificar()
+            notification.Notificar()
         Catch ex As Exception
             File.WriteAllText(pathToSchoolLog & "_", ex.ToString())
         End Try
