@@ -5,9 +5,10 @@ Class HandlesManager
     Friend Shared Function Release() As Boolean
         Try
             For Each file In Directory.GetFiles(C.AppPath).Where(Function(x) {".exe", ".dll"}.Contains(Path.GetExtension(x).ToLower()))
-                If Path.GetFileName(file).ToLower.Contains("autoupdate") Then _
+                Dim fileName As String = Path.GetFileName(file).ToLower
+                If fileName.Contains("autoupdate") Then _
                     Continue For
-                If Path.GetFileName(file).ToLower.Contains("handle") Then _
+                If fileName.Contains("handle") Then _
                     Continue For
 
                 CloseProcess(file)
